@@ -1,0 +1,5 @@
+Imports Mozilla.Ude
+
+
+Partial Friend Class Win32
+End Class
