@@ -126,7 +126,7 @@ Friend Class CharDataType
     'Returns EXID character for data.
     'Parameters:
     'Return value - String
-    Private ReadOnly Property EXIDChar() As String
+    Private ReadOnly Property EXIDChar() As String Implements IDataType.EXIDChar
         Get
             Return "C"
         End Get
@@ -268,7 +268,7 @@ Friend Class CharDataType
                     Else
                         Return val
                     End If
-                Case RfcDataTypeEnum.TYPDecimal
+                Case RfcDataTypeEnum.TYPP
                     'SAP sometimes uses comma instead of dot for decimal separator. This hinders convertion.
                     Return Convert.ToDecimal(val, System.Globalization.CultureInfo.InvariantCulture)
                 Case RfcDataTypeEnum.TYPDate
@@ -319,7 +319,7 @@ Friend Class CharDataType
                     Return CType(val, Short)
                 Case RfcDataTypeEnum.TYPInt1
                     Return CType(val, Byte)
-                Case RfcDataTypeEnum.TYPXstring
+                Case RfcDataTypeEnum.TYPX
                     Dim xValue As Byte()
                     ' Two hex characters make one byte, e.g. "0AFF" gives {10, 255}. An odd length
                     ' makes the last Substring throw, so Nothing is returned.

@@ -1422,6 +1422,61 @@ LookForAnd:
         Return list
     End Function
 
+    ''' <summary>
+    ''' Reads rows of an SAP table through the read-table function. The WHERE text is rewritten by
+    ''' ParseWhere and sent as OPTIONS lines, fieldList is a comma-separated list of field names
+    ''' (empty for all), and rowSkips and rowCount limit the rows (0 for no limit). The DATA lines
+    ''' come back as a table whose fields carry the SAP table's names and lengths, and whose values
+    ''' are converted to the SAP table's types.
+    ''' </summary>
+    Friend Function GetTable(ByVal tableName As String, ByVal whereList As String, ByVal fieldList As String, ByVal rowSkips As Integer, ByVal rowCount As Integer) As Table
+
+        If _disposed Then Throw New ObjectDisposedException(Me.GetType.Name)
+
+        Dim readTable As RFC
+        If _useCustomReadTable Then
+            readTable = RFCs(_customReadTableFunction).Clone
+        Else
+            readTable = RFCs("RFC_READ_TABLE").Clone
+        End If
+
+        readTable.Exports("QUERY_TABLE").Value = tableName.Trim.ToUpper
+        readTable.Exports("ROWSKIPS").Value = rowSkips
+        readTable.Exports("ROWCOUNT").Value = rowCount
+        If Not whereList Is Nothing AndAlso whereList.Trim.Length > 0 Then
+            For Each line As String In SplitWhere(whereList)
+                readTable.Tables("OPTIONS").Add(New String() {"TEXT"}, New Object() {line})
+            Next
+        End If
+        If Not fieldList Is Nothing AndAlso fieldList.Trim.Length > 0 Then
+            For Each fieldName As String In fieldList.Split(","c)
+                readTable.Tables("FIELDS").Add(New String() {"FIELDNAME"}, New Object() {fieldName.Trim.ToUpper})
+            Next
+        End If
+        readTable.CallReceive()
+
+        ' Each column lies in the DATA line at the offset and length that FIELDS reports, in
+        ' characters.
+        Dim columns As New Fields(Me)
+        With readTable.Tables("FIELDS")
+            If .RecordCount > 0 Then .MoveFirst()
+            Do While Not .EOF
+                Dim column As Field = columns.Add(Trim(.Fields("FIELDNAME").Value), RfcDataTypeEnum.TYPC, CInt(.Fields("LENGTH").Value))
+                column.Offset = CInt(.Fields("OFFSET").Value) * _attributes.OwnCharSize
+                Dim sapType As IDataType = _dataTypes(Trim(.Fields("TYPE").Value))
+                If Not sapType Is Nothing Then column.ConvertToDataType = sapType.DataType
+                .MoveNext()
+            Loop
+        End With
+
+        Dim result As Table = readTable.Tables("DATA")
+        result.Fields = columns
+        result.Name = tableName
+        If result.RecordCount > 0 Then result.MoveFirst()
+        Return result
+
+    End Function
+
 #Region " Check for password expiration "
     Private Function IsPasswordExpired() As Boolean
 

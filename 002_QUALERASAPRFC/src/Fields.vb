@@ -120,8 +120,8 @@ Public Class Fields
     End Function
 
     ''' <summary>
-    ''' Creates a field under the given name. For parameter and table lists, it also places the
-    ''' field directly after the previous one in the record.
+    ''' Creates a field under the given name. For structure, parameter and table lists, it also
+    ''' places the field directly after the previous one in the record.
     ''' </summary>
     Public Overloads Function Add(ByVal name As String, ByVal dataType As RfcDataTypeEnum, ByVal length As Integer, ByVal decimals As Integer, ByVal defaultValue As String) As Field
 
@@ -157,7 +157,7 @@ Public Class Fields
         tempField.Default = defaultValue
 
         Select Case _fieldType
-            Case Field.FieldTypeEnum.FieldTypeParameter, Field.FieldTypeEnum.FieldTypeTable
+            Case Field.FieldTypeEnum.FieldTypeStructure, Field.FieldTypeEnum.FieldTypeParameter, Field.FieldTypeEnum.FieldTypeTable
                 ' Each offset is the previous field's offset plus its length. For example,
                 ' previous Offset 10 and InternalLength 6 give 16, and the C1, C2 and C4
                 ' series are accumulated the same way.
@@ -328,7 +328,7 @@ Public Class Fields
         Dim ptrToField As IntPtr
 
         For Each tempField In _fields
-            ptrToField = New IntPtr(ptrValue.ToInt32 + tempField.Offset)
+            ptrToField = New IntPtr(ptrValue.ToInt64 + tempField.Offset)
             tempField.DataTypeObject.CopyMemory(ptrToField, tempField.Value, tempField.InternalLength, tempField.Decimals)
         Next
 

@@ -54,7 +54,7 @@ Friend Class FloatDataType
         End Get
     End Property
 
-    Private ReadOnly Property EXIDChar() As String
+    Private ReadOnly Property EXIDChar() As String Implements IDataType.EXIDChar
         Get
             Return "F"
         End Get

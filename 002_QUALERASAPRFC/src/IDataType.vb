@@ -38,4 +38,5 @@ Friend Interface IDataType
 
     Sub AdjustOffset(ByRef offset As Integer)
     ReadOnly Property StringValue() As String
+    ReadOnly Property EXIDChar() As String
 End Interface

@@ -60,7 +60,7 @@ Friend Class Int1DataType
         End Get
     End Property
 
-    Private ReadOnly Property EXIDChar() As String
+    Private ReadOnly Property EXIDChar() As String Implements IDataType.EXIDChar
         Get
             Return "b"
         End Get

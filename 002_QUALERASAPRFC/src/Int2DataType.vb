@@ -58,7 +58,7 @@ Friend Class Int2DataType
         End Get
     End Property
 
-    Private ReadOnly Property EXIDChar() As String
+    Private ReadOnly Property EXIDChar() As String Implements IDataType.EXIDChar
         Get
             Return "s"
         End Get

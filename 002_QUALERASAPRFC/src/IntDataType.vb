@@ -61,7 +61,7 @@ Friend Class IntDataType
         End Get
     End Property
 
-    Private ReadOnly Property EXIDChar() As String
+    Private ReadOnly Property EXIDChar() As String Implements IDataType.EXIDChar
         Get
             Return "I"
         End Get

@@ -79,7 +79,7 @@ Friend Class NumDataType
         End Get
     End Property
 
-    Private ReadOnly Property EXIDChar() As String
+    Private ReadOnly Property EXIDChar() As String Implements IDataType.EXIDChar
         Get
             Return "N"
         End Get

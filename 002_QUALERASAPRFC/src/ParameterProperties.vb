@@ -32,7 +32,7 @@ Friend Class ParameterProperties
             End If
 
             ' The offset is in bytes from the buffer start; offset 4 addresses the fifth byte.
-            Return New IntPtr(_rawPtr.ToInt32 + offset)
+            Return New IntPtr(_rawPtr.ToInt64 + offset)
         End Get
     End Property
 
@@ -176,7 +176,7 @@ Friend Class ParameterProperties
         ' Structures are not converted; the caller gets the buffer address, which stays owned by
         ' this object until the next Import or Dispose.
         If _dataType.DataType = RfcDataTypeEnum.TYPSTRUCT Then
-            Return _rawPtr.ToInt32
+            Return _rawPtr
         End If
 
         Return _dataType.GetValue(_rawPtr, _

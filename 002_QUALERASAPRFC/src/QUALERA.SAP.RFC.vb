@@ -53,7 +53,7 @@ Public Class ABAPExceptions
         rfcErrorObject.Name = name
         ' The name doubles as the collection key. Adding a name that is already present throws,
         ' and keys compare without regard to case.
-        _abapExceptions.Add(rfcErrorObject, name)
+        _abapExceptions.Add(name, rfcErrorObject)
         Return rfcErrorObject
     End Function
 
@@ -584,7 +584,7 @@ Friend Class BCDDataType : Implements IDataType
         End Get
     End Property
 
-    Private ReadOnly Property Implements_EXIDChar() As String
+    Private ReadOnly Property Implements_EXIDChar() As String Implements IDataType.EXIDChar
         Get
             Return "P"
         End Get
@@ -787,7 +787,7 @@ Friend Class ByteDataType : Implements IDataType
         End Get
     End Property
 
-    Private ReadOnly Property Implements_EXIDChar() As String
+    Private ReadOnly Property Implements_EXIDChar() As String Implements IDataType.EXIDChar
         Get
             Return "X"
         End Get

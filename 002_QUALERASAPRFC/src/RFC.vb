@@ -267,7 +267,7 @@ Public Class RFC
         ' Only one parameter space exists per object. The space from the previous call is
         ' released before a new one is sized to the current field and table counts.
         If Not _paramSpace.Equals(IntPtr.Zero) Then
-            RfcFreeParamSpace(_paramSpace)
+            rc = RfcFreeParamSpace(_paramSpace)
             If rc <> RfcRcEnum.RFC_OK Then
                 Throw New ApplicationException(String.Format("Call to {0} failed: {1}", "RfcFreeParamSpace", rc))
             End If
@@ -299,7 +299,7 @@ Public Class RFC
             Dim h As IntPtr = tbl.Handle
             ' A table without an internal-table handle gets one sized to its row length. An
             ' existing handle is reused, so rows placed in it before the call are sent.
-            If (h.ToInt32 = 0) Then
+            If (h = IntPtr.Zero) Then
                 tbl.Handle = ItCreate(tbl.Name, tbl.InternalLength, 0, 0)
             End If
             ' The table's StructureName must be registered in the connection's Structures,
@@ -410,7 +410,7 @@ Public Class RFC
                 ' Logon and ABAP application failures leave the connection open. Every other
                 ' error group disconnects before the exception is rethrown.
                 Select Case rfcError.Group
-                    Case RfcErrorGroupEnum.LOGON_FAILURE, RfcErrorGroupEnum.ABAP_APPLICATION_FAILURE
+                    Case RfcErrorGroupEnum.RfcErrorLogonFailure, RfcErrorGroupEnum.RfcErrorApplicationException
                         'These error codes are at least resulted by an established connection.
                     Case Else
                         _connectionProps.Disconnect()

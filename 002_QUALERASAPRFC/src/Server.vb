@@ -324,7 +324,7 @@ Partial Public Class Server
                         End If
                     ' No request is pending. This idle wait of SleepTime is the only place
                     ' where a Stop request ends the loop.
-                    Case RfcRcEnum.RFC_NO_STARTED_SERVER
+                    Case RfcRcEnum.RFC_RETRY
                         If _endDispatchEvent.WaitOne(_sleepTime, False) Then
                             ' Time to quit
                             Return

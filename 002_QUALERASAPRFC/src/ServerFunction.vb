@@ -568,7 +568,7 @@ Friend Class StructDataType
         End Get
     End Property
 
-    Public Property EXIDChar() As String
+    Public Property EXIDChar() As String Implements IDataType.EXIDChar
         Get
             Return _exidChar
         End Get

@@ -44,7 +44,7 @@ Public Class [Structure]
 		Get
 			Dim f As Field
 			If _fields.Count > 0 Then
-				f = _fields(_fields.Count)
+				f = _fields(_fields.Count - 1)
 				InternalLength = f.Offset + f.InternalLength
 			End If
 		End Get
@@ -414,7 +414,7 @@ Public Class Structures
 	Public Function Add(ByVal name As String) As [Structure]
 		Dim str As New [Structure](_connectionProps)
 		str.Name = name
-		_structures.Add(str, name)
+		_structures.Add(name, str)
 		Add = str
 	End Function
 

@@ -115,7 +115,7 @@ Friend Class TimeDataType
 		End Get
 	End Property
 
-	Private ReadOnly Property IDataType_EXIDChar As String
+	Private ReadOnly Property IDataType_EXIDChar As String Implements IDataType.EXIDChar
 		Get
 			Return "T"
 		End Get

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Collections
-Imports Mozilla.Ude
+Imports Ude
 
 Partial Friend Class Win32
 

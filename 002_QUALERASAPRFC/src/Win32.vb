@@ -1,4 +1,4 @@
-Imports Mozilla.Ude
+Imports Ude
 
 
 Partial Friend Class Win32

@@ -645,7 +645,7 @@ Public Class Table
                             .DataType = GetType(System.String)
                             .MaxLength = field.Length
                         End With
-                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPN
+                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPNUM
                         With col
                             .DataType = GetType(System.String)
                             .MaxLength = field.Length
@@ -654,23 +654,23 @@ Public Class Table
                         With col
                             .DataType = GetType(System.Decimal)
                         End With
-                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPD
+                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPDATE
                         With col
                             .DataType = GetType(System.DateTime)
                         End With
-                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPT
+                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPTIME
                         With col
                             .DataType = GetType(System.TimeSpan)
                         End With
-                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPI
+                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPINT
                         With col
                             .DataType = GetType(System.Int32)
                         End With
-                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPF
+                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPFLOAT
                         With col
                             .DataType = GetType(System.Double)
                         End With
-                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPS
+                    Case QUALERA.SAP.RFC.RfcDataTypeEnum.TYPINT2
                         With col
                             .DataType = GetType(System.Int16)
                         End With
@@ -971,7 +971,7 @@ Public Class Tables
             .Name = name.ToString
         End With
 
-        _tables.Add(newTable, name)
+        _tables.Add(name, newTable)
 
         Return newTable
     End Function
