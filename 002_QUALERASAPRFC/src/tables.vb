@@ -903,7 +903,7 @@ Class TableProperties
             Dim o As Object
 
             o = _colModifiedFieldNames.Item(name)
-            Return errorCode = 0
+            Return o IsNot Nothing
         End Get
         Set(ByVal Value As Boolean)
             If Value = True Then
