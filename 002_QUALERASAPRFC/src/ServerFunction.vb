@@ -65,10 +65,14 @@ Public Class ServerFunction
             End If
 
             ' The RFC definition is looked up by this function's name in the client connection.
-            ' Its Imports, Exports and Tables replace the empty collections built above.
+            ' What a client exports is what this function imports, and the other way round, so
+            ' its Exports, Imports and Tables replace the empty collections built above. Every
+            ' active parameter is passed, so the stack sizes stay the same through the call.
             With _clientConnection.RFCs.Item(_name).Clone
-                _imports = .Imports.Clone()
-                _exports = .Exports.Clone()
+                _imports = .Exports.Clone()
+                _imports.FieldType = Field.FieldTypeEnum.FieldTypeFunctionCall
+                _exports = .Imports.Clone()
+                _exports.FieldType = Field.FieldTypeEnum.FieldTypeFunctionCall
                 _tables = .Tables.Clone()
             End With
             _wasAutoCreated = True
