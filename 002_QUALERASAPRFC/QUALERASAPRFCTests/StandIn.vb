@@ -36,7 +36,12 @@ Public MustInherit Class StandIn
         Dim props As ConnectionProperties = conn.ConnectionProps
         Dim info As New Win32.RFC_ERROR_INFO_EX
         props.Handle = Win32.RfcOpenEx(props.ConnectionString, info)
-        If props.Handle <> 0 Then props.Attributes.Refresh(props.Handle)
+        If props.Handle <> 0 Then
+            props.ResetPingTimeout()
+            props.Attributes.Refresh(props.Handle)
+            props.PartnerSystemRelease = props.Attributes.PartnerSystemRelease
+            GetType(ConnectionProperties).GetField("_connectedConnectionString", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(props, props.ConnectionString)
+        End If
         Return info
     End Function
 
