@@ -37,4 +37,55 @@ Public Class FunctionCallTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheInterfaceComesFromSapWithItsExceptionTexts()
+        Using conn As Connection = Logon()
+            Dim rfc As RFC = conn.RFCs("STFC_CONNECTION")
+            Assert.Equal(1, rfc.Exports.Count)
+            Assert.Equal(255, rfc.Exports("REQUTEXT").Length)
+            Assert.True(rfc.Imports.Exists("ECHOTEXT") AndAlso rfc.Imports.Exists("RESPTEXT"))
+            rfc.Exports("REQUTEXT").Value = "Hello"
+            rfc.CallReceive()
+            Assert.Equal("Hello", rfc.Imports("ECHOTEXT").Value)
+            Assert.Contains("User: DEVELOPER", CStr(rfc.Imports("RESPTEXT").Value))
+            ' Blank exception texts are told apart by the dictionary: one without a text there
+            ' gets its own name.
+            With conn.RFCs("SUSR_LOGIN_CHECK_RFC").Exceptions
+                Assert.Equal("", .Item("PASSWORD_EXPIRED").Text)
+                Assert.Equal("WAIT", .Item("WAIT").Text)
+            End With
+            Assert.True(conn.RFCs("RFC_READ_TABLE").Exports("ROWCOUNT").IsOptional)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownFunctionIsAnAbapException()
+        Using conn As Connection = Logon()
+            Dim ex As RFCException = Assert.Throws(Of RFCException)(Function() conn.RFCs("Z_NO_SUCH_FUNCTION"))
+            Assert.Equal("FU_NOT_FOUND", ex.Message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StructuresGiveTheDictionaryFields()
+        Using conn As Connection = Logon()
+            Dim mara As [Structure] = conn.Structures("MARA")
+            Assert.Equal(6, mara.Fields.Count)
+            With mara.Fields("BRGEW")
+                Assert.Equal(RfcDataTypeEnum.TYPP, .DataType)
+                Assert.Equal(13, .Length)
+                Assert.Equal(7, .InternalLength)
+                Assert.Equal(36, .Offset)
+                Assert.Equal(3, .Decimals)
+                Assert.False(.IsKey)
+            End With
+            Assert.True(mara.Fields("MATNR").IsKey)
+            Assert.Equal("T134", mara.Fields("MTART").SapCheckTable)
+            Assert.Equal(43, mara.InternalLength)
+            Assert.NotEqual(0, mara.TypeHandle)
+            Dim ex As RFCException = Assert.Throws(Of RFCException)(Function() conn.Structures("NO_SUCH_STRUCTURE"))
+            Assert.Equal("NOT_FOUND", ex.Message)
+        End Using
+    End Sub
+
 End Class
