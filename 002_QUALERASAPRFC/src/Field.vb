@@ -48,6 +48,7 @@ Public Class Field
     Private _sapDomainName As String = ""
     Private _sapParameterID As String = ""
     Private _sapRollName As String = ""
+    Private _description As String = ""
     ''' <summary>
     ''' Native copy of an export value; the library reads it during the call.
     ''' </summary>
@@ -400,6 +401,16 @@ Public Class Field
 
     Friend Sub SetSapRollName(ByVal value As String)
         _sapRollName = value
+    End Sub
+
+    Public ReadOnly Property Description() As String
+        Get
+            Return _description
+        End Get
+    End Property
+
+    Friend Sub SetDescription(ByVal value As String)
+        _description = value
     End Sub
 
     ''' <summary>

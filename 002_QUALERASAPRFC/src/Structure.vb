@@ -356,6 +356,7 @@ Public Class [Structure]
                            f.SetSapDomainName(CType(.Fields("DOMNAME").Value, String))
                            f.SetSapParameterID(CType(.Fields("MEMORYID").Value, String))
                            f.SetSapRollName(CType(.Fields("ROLLNAME").Value, String))
+                           f.SetDescription(CType(.Fields("FIELDTEXT").Value, String))
 						f = Nothing
 						.MoveNext()
 					Loop
