@@ -12,8 +12,8 @@ Module Program
             conn.LoadSettings()
             Try
                 conn.Connect()
-                Dim rows As Data.DataTable = conn.GetTable(tableName).CopyToDataTable()
-                For Each row As Data.DataRow In rows.Rows
+                Dim rows As System.Data.DataTable = conn.GetTable(tableName).CopyToDataTable()
+                For Each row As System.Data.DataRow In rows.Rows
                     Console.WriteLine(String.Join(vbTab, row.ItemArray))
                 Next
                 Return 0

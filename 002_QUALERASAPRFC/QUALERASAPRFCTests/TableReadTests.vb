@@ -48,7 +48,7 @@ Public Class TableReadRuleTests
             Assert.Equal(3, t.Fields.Count)
             Assert.Equal(1, t.AbsolutePosition)
             Assert.Equal("VALVE-200", t.Fields("MATNR").Value)
-            Dim dt As Data.DataTable = t.CopyToDataTable()
+            Dim dt As System.Data.DataTable = t.CopyToDataTable()
             Assert.Equal(New Date(2023, 11, 15), dt.Rows(0)("ERSDA"))
             Assert.Equal(0.75D, CDec(dt.Rows(0)("BRGEW")))
             Assert.Equal(GetType(Decimal), dt.Columns("BRGEW").DataType)
