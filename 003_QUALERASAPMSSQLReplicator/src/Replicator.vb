@@ -1,5 +1,4 @@
 Imports System.Data
-Imports System.Data.OleDb
 
 ''' Public Class Replicator
 ''' Purpose:    One replication job: an SAP table copied into an SQL table, with the SAP

@@ -27,7 +27,7 @@
 #include <unistd.h>
 
 enum { RFC_OK, RFC_FAILURE, RFC_EXCEPTION, RFC_SYS_EXCEPTION, RFC_CALL, RFC_INTERNAL_COM, RFC_CLOSED,
-       RFC_RETRY, RFC_INVALID_HANDLE = 18, RFC_INVALID_PARAMETER = 19 };
+       RFC_RETRY, RFC_INVALID_HANDLE = 18, RFC_INVALID_PARAMETER = 19, RFC_CANCELED = 20 };
 enum { GRP_COMMUNICATION = 102, GRP_LOGON_FAILURE = 103, GRP_SYSTEM_FAILURE = 104,
        GRP_APPLICATION_EXCEPTION = 105, GRP_RESOURCE = 106 };
 #define TYPE_HANDLE_BASE 1000
@@ -936,7 +936,7 @@ int RfcCancel(int handle, int type) {
     conn_t *c = get_conn(handle);
     if (!c) return RFC_CLOSED;
     clear_out(c);
-    return 22; /* RFC_CANCELED */
+    return RFC_CANCELED;
 }
 
 /* Ends the user context: work not committed is rolled back. */
