@@ -608,6 +608,7 @@ static void fn_read_table(conn_t *c, space_t *s) {
     int known = sqlite3_step(st) == SQLITE_ROW;
     sqlite3_finalize(st);
     if (!known || !load_layout(c->db, table, &lay)) { raise_exception(c, "TABLE_NOT_AVAILABLE"); return; }
+    char delimiter = export_text(s, "DELIMITER", buf, sizeof buf) ? buf[0] : 0;
     int skips = export_text(s, "ROWSKIPS", buf, sizeof buf) ? atoi(buf) : 0;
     int count = export_text(s, "ROWCOUNT", buf, sizeof buf) ? atoi(buf) : 0;
 
@@ -655,17 +656,18 @@ static void fn_read_table(conn_t *c, space_t *s) {
             snprintf(num, sizeof num, "%d", offset); row_put(&fldl, row, "OFFSET", num);
             snprintf(num, sizeof num, "%d", char_len(sel[i])); row_put(&fldl, row, "LENGTH", num);
             snprintf(num, sizeof num, "%c", sel[i]->type); row_put(&fldl, row, "TYPE", num);
-            offset += char_len(sel[i]);
+            offset += char_len(sel[i]) + (delimiter ? 1 : 0);
         }
     }
     itab_t *data = table_par(s, "DATA", &datal, c->db);
     while (data && sqlite3_step(st) == SQLITE_ROW) {
         unsigned char *row = ItAppLine(data);
         memset(row, ' ', data->reclen);
-        for (int i = 0, off = 0; i < nsel && off < data->reclen; off += char_len(sel[i]), i++) {
+        for (int i = 0, off = 0; i < nsel && off < data->reclen; off += char_len(sel[i]) + (delimiter ? 1 : 0), i++) {
             int len = char_len(sel[i]);
             if (off + len > data->reclen) len = data->reclen - off;
             char_form(sel[i], st, i, (char *)row + off, len);
+            if (delimiter && i < nsel - 1 && off + len < data->reclen) row[off + len] = delimiter;
         }
     }
     sqlite3_finalize(st);
