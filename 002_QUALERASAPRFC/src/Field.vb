@@ -34,7 +34,6 @@ Public Class Field
     Private _default As String = ""
     Private _offset As Integer
     Private _c1Offset, _c2Offset, _c4Offset As Integer
-    Private _c1Length, _c2Length, _c4Length As Integer
     Private _fields As Fields
     Private _modified As Boolean
     Private _value As Object
