@@ -16,6 +16,26 @@ Public Class LogonTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData("NSP", True)>
+    <InlineData("QAS", False)>
+    Public Sub ALoadBalancedLogonGoesToTheSystemNamed(ByVal system As String, ByVal opens As Boolean)
+        Using conn As Connection = Settings("DEVELOPER", "Secret1")
+            conn.ConnectionType = Connection.RfcConnectionType.RfcConnTypeLoadBalanced
+            conn.MessageServerHostName = "localhost"
+            conn.R3SystemName = system
+            conn.GroupName = "PUBLIC"
+            Dim info As Win32.RFC_ERROR_INFO_EX = Open(conn)
+            Assert.Equal(opens, conn.IsConnected)
+            If opens Then
+                Assert.Equal("localhost", conn.Attributes.PartnerHostName)
+                Assert.Equal("NSP", conn.Attributes.R3SystemName)
+            Else
+                Assert.Equal(RfcErrorGroupEnum.RfcErrorCommunication, info.Group)
+            End If
+        End Using
+    End Sub
+
     <Fact>
     Public Sub AWrongPasswordIsALogonFailureWithTheSystemsMessage()
         Using conn As Connection = Settings("DEVELOPER", "wrong")

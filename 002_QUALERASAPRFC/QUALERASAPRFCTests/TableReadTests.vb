@@ -40,6 +40,17 @@ Public Class TableReadRuleTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData("T002", "SPRAS EQ 'de'", 1)>
+    <InlineData("T002", "SPRAS NE 'D' AND LAISO GE 'EN'", 2)>
+    <InlineData("MARA", "MATNR LIKE 'p%'", 0)>
+    <InlineData("MAKT", "MAKTX LIKE 'P%'", 2)>
+    Public Sub SapTakesAbapComparisonWordsAndCaseSensitiveLike(ByVal table As String, ByVal where As String, ByVal rows As Integer)
+        Using conn As Connection = Logon()
+            Assert.Equal(rows, conn.GetTable(table, where).RecordCount)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub RowSkipsRowCountAndFieldListLimitTheRead()
         Using conn As Connection = Logon()

@@ -323,6 +323,7 @@ static sqlite3 *open_db(void) {
     sqlite3 *db;
     if (sqlite3_open(path, &db) != SQLITE_OK) return NULL;
     sqlite3_busy_timeout(db, 5000);
+    sqlite3_exec(db, "PRAGMA case_sensitive_like = ON", NULL, NULL, NULL); /* as SAP's LIKE */
     if (create) {
         env = getenv("RFC_STUB_SQL");
         if (env && *env) snprintf(script, sizeof script, "%s", env); else beside_library("sap.sql", script, sizeof script);
@@ -599,6 +600,24 @@ static void char_form(const fld_t *f, sqlite3_stmt *st, int col, char *out, int 
     if (strchr("PIFsb", f->type)) memcpy(out + len - n, txt, n); else memcpy(out, txt, n);
 }
 
+/* Copies a WHERE clause into out, ABAP's comparison words outside literals made SQL's. */
+static int sql_where(char *out, int size, const char *where) {
+    static const char *words[] = { "EQ", "=", "NE", "<>", "LT", "<", "LE", "<=", "GT", ">", "GE", ">=" };
+    int n = 0, quoted = 0;
+    for (const char *p = where; *p && n < size - 3; p++) {
+        int w = -1;
+        if (*p == '\'') quoted = !quoted;
+        else if (!quoted && (p == where || !(isalnum((unsigned char)p[-1]) || p[-1] == '_')) && p[1] &&
+                 !(isalnum((unsigned char)p[2]) || p[2] == '_'))
+            for (int i = 0; i < 12 && w < 0; i += 2)
+                if (!strncasecmp(p, words[i], 2)) w = i + 1;
+        if (w > 0) { n += snprintf(out + n, size - n, "%s", words[w]); p++; }
+        else out[n++] = *p;
+    }
+    out[n] = 0;
+    return n;
+}
+
 static void fn_read_table(conn_t *c, space_t *s) {
     char table[64], buf[600], text[600], num[32];
     layout_t lay, optl, fldl, datal;
@@ -632,12 +651,15 @@ static void fn_read_table(conn_t *c, space_t *s) {
     for (int i = 0; i < nsel; i++) n += snprintf(sql + n, 65536 - n, "%s\"%s\"", i ? ", " : "", sel[i]->name);
     n += snprintf(sql + n, 65536 - n, " FROM \"%s\" WHERE (", table);
     itab_t *options = table_par(s, "OPTIONS", &optl, c->db);
+    char *where = calloc(1, 65536);
     int any = 0;
-    for (int i = 0; options && i < options->count; i++) {
+    for (int i = 0, w = 0; options && i < options->count; i++) {
         row_get(&optl, options->lines[i], "TEXT", text, sizeof text);
         any |= text[0] != 0;
-        n += snprintf(sql + n, 65536 - n, "%s ", text);
+        w += snprintf(where + w, 65536 - w, "%s ", text);
     }
+    n += sql_where(sql + n, 65536 - n, where);
+    free(where);
     n += snprintf(sql + n, 65536 - n, "%s)", any ? "" : "1 = 1");
     if (!strcmp(lay.f[0].name, "MANDT")) n += snprintf(sql + n, 65536 - n, " AND MANDT = ?");
     snprintf(sql + n, 65536 - n, " LIMIT %d OFFSET %d", count > 0 ? count : -1, skips);
@@ -779,11 +801,15 @@ static int conn_param(const char *s, const char *key, char *out, int outlen) {
 static int is_this_machine(const char *host) {
     char self[256];
     gethostname(self, sizeof self);
-    struct addrinfo *ai = NULL;
+    struct addrinfo hints = { .ai_socktype = SOCK_STREAM }, *ai = NULL;
     int local = !strcasecmp(host, self);
-    if (!local && getaddrinfo(host, NULL, NULL, &ai) == 0) {
-        struct sockaddr_in *in = (struct sockaddr_in *)ai->ai_addr;
-        local = ai->ai_family == AF_INET && (ntohl(in->sin_addr.s_addr) >> 24) == 127;
+    /* Any of the name's addresses, IPv4 or IPv6, that a socket can be bound to is a loopback or this machine's. */
+    if (!local && getaddrinfo(host, NULL, &hints, &ai) == 0) {
+        for (struct addrinfo *p = ai; p && !local; p = p->ai_next) {
+            int fd = socket(p->ai_family, SOCK_STREAM, 0);
+            local = fd >= 0 && !bind(fd, p->ai_addr, p->ai_addrlen);
+            if (fd >= 0) close(fd);
+        }
         freeaddrinfo(ai);
     }
     return local;
@@ -833,12 +859,14 @@ static void fill_attributes(conn_t *c, int handle, const char *sysid, const char
 }
 
 int RfcOpenEx(const char *connect, RFC_ERROR_INFO_EX *info) {
-    char host[101], sysnr[8], passwd[64], newpass[64], pass[64] = "", sysid[9] = "", release[8] = "", sysnr_db[4] = "";
+    char host[101], sysnr[9], passwd[64], newpass[64], pass[64] = "", sysid[9] = "", release[8] = "", sysnr_db[4] = "";
     int handle = 0, state = -1;
     conn_t *c = NULL;
     sqlite3 *db = NULL;
     memset(info, 0, sizeof *info);
-    if (!conn_param(connect, "ASHOST", host, sizeof host) || !is_this_machine(host)) {
+    /* Load-balanced: the system's message server (MSHOST, R3NAME) is this machine too. */
+    int lb = !conn_param(connect, "ASHOST", host, sizeof host) && conn_param(connect, "MSHOST", host, sizeof host);
+    if (!host[0] || !is_this_machine(host)) {
         set_error(GRP_COMMUNICATION, "RFC_ERROR_COMMUNICATION", "partner '%s' not reached (only this machine's application server exists)", host);
         goto fail;
     }
@@ -853,9 +881,9 @@ int RfcOpenEx(const char *connect, RFC_ERROR_INFO_EX *info) {
         snprintf(release, sizeof release, "%s", col_text(st, 2));
     }
     sqlite3_finalize(st);
-    conn_param(connect, "SYSNR", sysnr, sizeof sysnr);
-    if (strcmp(sysnr, sysnr_db)) {
-        set_error(GRP_COMMUNICATION, "RFC_ERROR_COMMUNICATION", "partner '%s:sapgw%s' not reached", host, sysnr);
+    conn_param(connect, lb ? "R3NAME" : "SYSNR", sysnr, sizeof sysnr);
+    if (strcmp(sysnr, lb ? sysid : sysnr_db)) {
+        set_error(GRP_COMMUNICATION, "RFC_ERROR_COMMUNICATION", lb ? "partner '%s:%s' not reached" : "partner '%s:sapgw%s' not reached", host, sysnr);
         goto fail;
     }
     if (!(c = new_conn(&handle))) {

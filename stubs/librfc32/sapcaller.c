@@ -5,7 +5,7 @@
  *
  *   sapcaller -g HOST -x SERVICE -a PROGRAM_ID -f FUNCTION [NAME=value ...]
  *
- * HOST must be this machine; service sapgwNN is port 3300 + NN. Exit code 0 when the call answered
+ * HOST must be this machine (the gateway is on its loopback); service sapgwNN is port 3300 + NN. Exit code 0 when the call answered
  * OK, 1 otherwise.
  */
 #include <arpa/inet.h>
@@ -32,14 +32,23 @@ int main(int argc, char **argv) {
         fprintf(stderr, "usage: sapcaller -g HOST -x SERVICE -a PROGRAM_ID -f FUNCTION [NAME=value ...]\n");
         return 2;
     }
-    struct addrinfo hints = { .ai_family = AF_INET, .ai_socktype = SOCK_STREAM }, *ai;
-    if (getaddrinfo(host, NULL, &hints, &ai) ||
-        (ntohl(((struct sockaddr_in *)ai->ai_addr)->sin_addr.s_addr) >> 24) != 127) {
+    /* The host is this machine when a socket can be bound to any of its addresses, IPv4 or IPv6. */
+    struct addrinfo hints = { .ai_socktype = SOCK_STREAM }, *ai, *p;
+    int local = 0;
+    if (!getaddrinfo(host, NULL, &hints, &ai)) {
+        for (p = ai; p && !local; p = p->ai_next) {
+            int fd = socket(p->ai_family, SOCK_STREAM, 0);
+            local = fd >= 0 && !bind(fd, p->ai_addr, p->ai_addrlen);
+            if (fd >= 0) close(fd);
+        }
+        freeaddrinfo(ai);
+    }
+    if (!local) {
         fprintf(stderr, "sapcaller: gateway host %s is not this machine\n", host);
         return 1;
     }
-    struct sockaddr_in addr = *(struct sockaddr_in *)ai->ai_addr;
-    freeaddrinfo(ai);
+    /* The registered program plays its gateway on the loopback. */
+    struct sockaddr_in addr = { .sin_family = AF_INET, .sin_addr.s_addr = htonl(INADDR_LOOPBACK) };
     addr.sin_port = htons(strncasecmp(service, "sapgw", 5) ? atoi(service) : 3300 + atoi(service + 5));
     int fd = socket(AF_INET, SOCK_STREAM, 0);
     if (connect(fd, (struct sockaddr *)&addr, sizeof addr)) {
