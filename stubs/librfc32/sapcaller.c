@@ -5,8 +5,8 @@
  *
  *   sapcaller -g HOST -x SERVICE -a PROGRAM_ID -f FUNCTION [NAME=value ...]
  *
- * HOST must be this machine (the gateway is on its loopback); service sapgwNN is port 3300 + NN. Exit code 0 when the call answered
- * OK, 1 otherwise.
+ * HOST must be this machine (the gateway is on its loopback); service sapgwNN is port 3300 + NN.
+ * Exit code 0 when the call answered OK, 1 otherwise.
  */
 #include <arpa/inet.h>
 #include <netdb.h>
