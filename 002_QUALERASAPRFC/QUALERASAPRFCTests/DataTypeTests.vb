@@ -41,4 +41,22 @@ Public Class DataTypeTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TextIsUpperCasedWhenAskedAndZeroTerminatedValuesKeepEveryByte()
+        Using conn As New Connection
+            Dim buffer As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(16)
+            Try
+                conn.ConnectionProps.DataTypes(RfcDataTypeEnum.TYPC).CopyMemory(buffer, "abc", 3, 0, True)
+                Assert.Equal("ABC", Runtime.InteropServices.Marshal.PtrToStringAnsi(buffer, 3))
+                ' An embedded value points at zero-terminated text; an empty one is read too.
+                Runtime.InteropServices.Marshal.WriteByte(buffer, 8, 0)
+                Runtime.InteropServices.Marshal.WriteIntPtr(buffer, New IntPtr(buffer.ToInt64 + 8))
+                Assert.Null(CType(New XmlDataType, IDataType).GetValue(buffer, 0, 0))
+                Assert.Null(CType(New EmbeddedStructDataType, IDataType).GetValue(buffer, 0, 0))
+            Finally
+                Runtime.InteropServices.Marshal.FreeHGlobal(buffer)
+            End Try
+        End Using
+    End Sub
+
 End Class

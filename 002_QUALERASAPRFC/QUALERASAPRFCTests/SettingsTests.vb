@@ -65,6 +65,10 @@ Public Class SettingsTests
             Dim ex As LicenseException = Assert.Throws(Of LicenseException)(Function() conn.Connect())
             Assert.StartsWith("No licenses found.", ex.Message)
             Assert.False(conn.IsConnected)
+            ' A call connects by itself, and meets the same check each time.
+            Dim ping As RFC = conn.RFCs.Add("RFCPING")
+            Assert.Throws(Of LicenseException)(Function() ping.CallReceive())
+            Assert.Throws(Of LicenseException)(Function() ping.CallReceive())
         End Using
     End Sub
 

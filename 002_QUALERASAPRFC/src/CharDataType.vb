@@ -90,7 +90,7 @@ Friend Class CharDataType
                 End If
                 If Me._connectionProps.CodePageDictionary.ContainsKey(Me._connectionProps.Attributes.PartnerCodePage) Then
                     Dim conn As ConnectionProperties = Me._connectionProps
-                    byteValue = Win32.WideCharToMultiByte(CInt(conn.CodePageDictionary(conn.Attributes.PartnerCodePage)), (value.ToString & fill))
+                    byteValue = Win32.WideCharToMultiByte(CInt(conn.CodePageDictionary(conn.Attributes.PartnerCodePage)), (val & fill))
                     conn = Nothing
                     ' Conversion can yield fewer bytes than length, so the array is grown to
                     ' exactly length bytes.
@@ -105,7 +105,7 @@ Friend Class CharDataType
                     End If
                 Else
                     ' A partner code page missing from the dictionary falls back to Windows-1252.
-                    byteValue = System.Text.Encoding.GetEncoding(1252).GetBytes(value.ToString & fill)
+                    byteValue = System.Text.Encoding.GetEncoding(1252).GetBytes(val & fill)
                 End If
         End Select
 
@@ -287,14 +287,14 @@ Friend Class CharDataType
                         Return (dt.ToString("yyyy-MM-dd"))
                     ElseIf System.Text.RegularExpressions.Regex.IsMatch(val.Trim, "^\d\d[/]\d\d[/]\d\d$") Then
                         val = val.Trim
-                        ' Read as MM/DD/YY. The two-digit year becomes years 1-99, not a
-                        ' four-digit year.
-                        Dim dt As New DateTime(Convert.ToInt32(val.Substring(6, 2)), Convert.ToInt32(val.Substring(0, 2)), Convert.ToInt32(val.Substring(3, 2)))
+                        ' Read as MM/DD/YY. The two-digit year becomes a four-digit one by the
+                        ' calendar's century window, e.g. 24 gives 2024 and 99 gives 1999.
+                        Dim dt As New DateTime(System.Globalization.CultureInfo.InvariantCulture.Calendar.ToFourDigitYear(Convert.ToInt32(val.Substring(6, 2))), Convert.ToInt32(val.Substring(0, 2)), Convert.ToInt32(val.Substring(3, 2)))
                         Return (dt.ToString("yyyy-MM-dd"))
                     ElseIf System.Text.RegularExpressions.Regex.IsMatch(val.Trim, "^\d\d[.]\d\d[.]\d\d$") Then
                         val = val.Trim
                         ' Read as DD.MM.YY, with the same two-digit year.
-                        Dim dt As New DateTime(Convert.ToInt32(val.Substring(6, 2)), Convert.ToInt32(val.Substring(3, 2)), Convert.ToInt32(val.Substring(0, 2)))
+                        Dim dt As New DateTime(System.Globalization.CultureInfo.InvariantCulture.Calendar.ToFourDigitYear(Convert.ToInt32(val.Substring(6, 2))), Convert.ToInt32(val.Substring(3, 2)), Convert.ToInt32(val.Substring(0, 2)))
                         Return (dt.ToString("yyyy-MM-dd"))
                     Else
                         ' Other shapes are returned untrimmed, exactly as read.

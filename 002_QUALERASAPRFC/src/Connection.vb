@@ -878,20 +878,20 @@ Public Class Connection
          remainder = parseRegex.Replace(sStatement, "$6").Trim
 
          If System.Text.RegularExpressions.Regex.IsMatch(remainder, "WHERE\s+(.*)") Then
-            sWhere = parseRegex.Replace(remainder, "$1").Trim
+            sWhere = System.Text.RegularExpressions.Regex.Replace(remainder, "WHERE\s+(.*)", "$1").Trim
 
             If System.Text.RegularExpressions.Regex.IsMatch(sWhere, "(.*)ORDER\s+BY\s+(.*)") Then
-               sOrder = parseRegex.Replace(sWhere, "$2").Trim.ToUpper
-               sWhere = parseRegex.Replace(sWhere, "$1").Trim
+               sOrder = System.Text.RegularExpressions.Regex.Replace(sWhere, "(.*)ORDER\s+BY\s+(.*)", "$2").Trim.ToUpper
+               sWhere = System.Text.RegularExpressions.Regex.Replace(sWhere, "(.*)ORDER\s+BY\s+(.*)", "$1").Trim
             End If
 
             parseOK = True
          Else
             If System.Text.RegularExpressions.Regex.IsMatch(remainder, "(.*)ORDER\s+BY\s+(.*)") Then
-               sOrder = parseRegex.Replace(remainder, "$2").Trim.ToUpper
+               sOrder = System.Text.RegularExpressions.Regex.Replace(remainder, "(.*)ORDER\s+BY\s+(.*)", "$2").Trim.ToUpper
             End If
 
-            If parseRegex.Replace(remainder, "$1").Trim = "" Then
+            If System.Text.RegularExpressions.Regex.Replace(remainder, "(.*)ORDER\s+BY\s+(.*)", "$1").Trim = "" Then
                parseOK = True
             End If
          End If

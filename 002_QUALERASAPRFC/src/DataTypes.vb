@@ -417,8 +417,8 @@ Friend Class EmbeddedStructDataType
 
         Dim tmp2(3) As Byte
 
-        Dim value(lenght - 2) As Byte
-        Marshal.Copy(inner, value, 0, Math.Min(value.Length, lenght - 1))
+        Dim value(lenght - 1) As Byte
+        Marshal.Copy(inner, value, 0, Math.Min(value.Length, lenght))
 
         Dim doc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
         Dim memoryStream As New System.IO.MemoryStream(value)

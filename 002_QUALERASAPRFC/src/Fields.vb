@@ -69,8 +69,8 @@ Public Class Fields
             If Count > 0 Then
                 tempField = _fields(Count - 1)
                 ' The buffer is sized from where the field at index Count - 1 ends. For
-                ' example, Offset 16 plus InternalLength 8 gives ReDim data(24).
-                ReDim data(tempField.Offset + tempField.InternalLength)
+                ' example, Offset 16 plus InternalLength 8 gives 24 bytes, ReDim data(23).
+                ReDim data(tempField.Offset + tempField.InternalLength - 1)
                 itabRows = Win32.ItFill(_tableProps.Handle)
                 ' Rows are numbered from 1. AbsolutePosition must lie between 1 and the row
                 ' count from ItFill, or ApplicationException is thrown before any memory is

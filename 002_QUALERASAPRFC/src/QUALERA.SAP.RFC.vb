@@ -673,6 +673,7 @@ Friend Class BCDDataType : Implements IDataType
         sbCharData.Append(ChrW(0), resultSize)
 
         rc = Win32.RfcConvertBcdToChar(sourcePtr, length, decimals, sbCharData, resultSize)
+        If rc <> 0 Then Throw New ApplicationException("Call to RfcConvertBcdToChar failed with return code: " & rc.ToString)
 
         charBuffer = sbCharData.ToString
 

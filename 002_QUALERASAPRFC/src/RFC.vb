@@ -244,8 +244,8 @@ Public Class RFC
 
     ''' <summary>
     ''' The flag lets a call made while the connection is being set up skip the auto-connect
-    ''' step instead of entering Connect again. It is cleared again below whether or not a
-    ''' connect happened.
+    ''' step instead of entering Connect again. It is cleared again below whether a connect
+    ''' happened, failed or was skipped.
     ''' </summary>
     Private _connecting As Boolean
     Public Function CallReceive(ByVal timeoutSecs As Integer) As Boolean
@@ -258,9 +258,13 @@ Public Class RFC
 
         If Me.AutoConnect And Not _connecting Then
             _connecting = True
-            If Not _connectionProps.Connect Then
-                Throw New ApplicationException("Connection is not set")
-            End If
+            Try
+                If Not _connectionProps.Connect Then
+                    Throw New ApplicationException("Connection is not set")
+                End If
+            Finally
+                _connecting = False
+            End Try
         End If
         _connecting = False
 
@@ -719,6 +723,7 @@ Public Class RFC
                     End Select
                     paramsRecordSet.MoveNext()
                 End While
+                rfcDescribeFunction.Dispose()
 
                 Dim msg As String = String.Empty
                 Dim recList As Boolean = False

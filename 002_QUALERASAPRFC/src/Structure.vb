@@ -327,7 +327,7 @@ Public Class [Structure]
 					If Left(.Attributes.PartnerSystemRelease, 1) >= "6" Then
 						unicode1 = New Byte(0) {}
 						unicode1(0) = CType(.Attributes.OwnCharSize, Byte)
-						fieldInfoRfc.Exports("UCLEN").Value = Encoding.Unicode.GetString(unicode1)
+						fieldInfoRfc.Exports("UCLEN").Value = unicode1
 					End If
 				End With
 				fieldInfoRfc.CallReceive()

@@ -157,7 +157,7 @@ Friend Class TimeDataType
    End Function
 
 	Private Function IDataType_GetValue(sourcePtr As IntPtr) As Object Implements IDataType.GetValue
-		Return IDataType_GetValue(sourcePtr, 0, 0, RfcDataTypeEnum.TYPC)
+		Return IDataType_GetValue(sourcePtr, IDataType_GetInternalLength(), 0, RfcDataTypeEnum.TYPC)
 	End Function
 
 	Private Function IDataType_GetValue(sourcePtr As IntPtr, length As Integer) As Object Implements IDataType.GetValue

@@ -143,10 +143,10 @@ Friend Class XmlDataType
         Next
 
         ' Rezise the array that will hold the bytes contained in the set
-        ReDim arrbTemp((L - 2))
-        ' Five bytes followed by a zero give L = 5, an array of 4 bytes, and the first 4 bytes
-        ' copied. Math.Min always equals L - 1 here.
-        Marshal.Copy(srcPtr, arrbTemp, 0, Math.Min(arrbTemp.Length, L - 1))
+        ReDim arrbTemp((L - 1))
+        ' Five bytes followed by a zero give L = 5, an array of 5 bytes, and all 5 bytes
+        ' copied. Math.Min always equals L here.
+        Marshal.Copy(srcPtr, arrbTemp, 0, Math.Min(arrbTemp.Length, L))
 
         Dim xmlDocument As New XmlDocument
         Dim documentStream As New MemoryStream(arrbTemp)

@@ -358,13 +358,8 @@ Public Class Table
         ' change together.
         _tableProps.RecordCount += 1
 
-        'If current position is -1 (before it was empty) set to 1
-        'otherwise increase by 1
-        If _tableProps.AbsolutePosition < 0 Then
-            _tableProps.AbsolutePosition = 1
-        Else
-            _tableProps.AbsolutePosition += 1
-        End If
+        'The cursor moves to the new record, the last one
+        _tableProps.AbsolutePosition = _tableProps.RecordCount
 
         'In order to move the new record to the correct order
         'Execute the sort procedure after the new record is added
@@ -382,7 +377,7 @@ Public Class Table
         Next
 
         'Assign user value
-        If fieldList IsNot Nothing Then
+        If fieldList IsNot Nothing AndAlso values IsNot Nothing Then
             Dim i As Integer
             ' values is indexed in step with fieldList and must be at least as long.
             For i = 0 To fieldList.Length - 1
@@ -918,7 +913,54 @@ Class TableProperties
         MyBase.New()
     End Sub
 
+    ''' <summary>
+    ''' Orders the rows by the sort fields, e.g. "MATNR, ERSDA DESC": afterwards
+    ''' _absPos2SortedPos(n) is the native row at position n. The cursor stays on its row.
+    ''' </summary>
     Friend Sub ExecuteSort(ByRef objFields As Fields)
+        If Not IsSorted Then Return
+        AllSortFieldsExistInTable(objFields, _sortFields)
+
+        Dim position As Integer = _absolutePosition
+        Dim currentRow As Integer = position
+        If _absPos2SortedPos IsNot Nothing AndAlso position >= 1 AndAlso position < _absPos2SortedPos.Length Then currentRow = _absPos2SortedPos(position)
+        Dim names() As String = _sortFields.Split(","c)
+        Dim descending(names.Length - 1) As Boolean
+        For i As Integer = 0 To names.Length - 1
+            Dim words() As String = names(i).Trim.Split(" "c)
+            names(i) = words(0)
+            descending(i) = words(words.Length - 1).ToUpper = "DESC"
+        Next
+
+        Dim rows(_recordCount - 1) As Integer
+        Dim keys(_recordCount - 1)() As Object
+        _sortInProgress = True
+        Try
+            For row As Integer = 1 To _recordCount
+                _absolutePosition = row
+                rows(row - 1) = row
+                keys(row - 1) = New Object(names.Length - 1) {}
+                For i As Integer = 0 To names.Length - 1
+                    keys(row - 1)(i) = objFields(names(i)).Value
+                Next
+            Next
+        Finally
+            _sortInProgress = False
+            _absolutePosition = position
+        End Try
+
+        Array.Sort(rows, Function(a As Integer, b As Integer)
+                             For i As Integer = 0 To names.Length - 1
+                                 Dim c As Integer = Comparer.Default.Compare(keys(a - 1)(i), keys(b - 1)(i))
+                                 If c <> 0 Then Return If(descending(i), -c, c)
+                             Next
+                             Return a.CompareTo(b)
+                         End Function)
+        ReDim _absPos2SortedPos(_recordCount)
+        For n As Integer = 1 To _recordCount
+            _absPos2SortedPos(n) = rows(n - 1)
+            If position >= 1 AndAlso rows(n - 1) = currentRow Then _absolutePosition = n
+        Next
     End Sub
 
     Private Function AllSortFieldsExistInTable(ByRef fields As Fields, ByRef sortFields As String) As Boolean
@@ -936,7 +978,7 @@ Class TableProperties
         s = s.Replace("DESC", "")
         strArray = s.Split(","c)
         For Each sortField In strArray
-            If Not fields.Exists(sortField) Then
+            If Not fields.Exists(sortField.Trim) Then
                 flag = False
                 Throw New ApplicationException("The column ['" & sortField & "] does not exist in the Table")
             End If
@@ -1000,7 +1042,7 @@ Public Class Tables
     End Function
 
     Public Sub Remove(ByVal indexKey As Object)
-        _tables.Remove(CStr(indexKey))
+        If TypeOf indexKey Is Integer Then _tables.Remove(CInt(indexKey)) Else _tables.Remove(CStr(indexKey))
     End Sub
 
     Public Function Contains(ByVal indexKey As Object) As Boolean
@@ -1008,6 +1050,9 @@ Public Class Tables
     End Function
 
     Public Sub Clear()
+        For Each t As Table In _tables
+            t.Dispose()
+        Next
         _tables.Clear()
     End Sub
 

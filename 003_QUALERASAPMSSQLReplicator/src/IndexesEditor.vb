@@ -16,7 +16,7 @@ Public Class IndexesEditor
 
 	Public Overrides Function EditValue(ByVal context As ITypeDescriptorContext, ByVal provider As IServiceProvider, ByVal value As Object) As Object
 		Try
-			Dim frm As New SapFieldEditorForm
+			Using frm As New SapFieldEditorForm
 			Dim service As IWindowsFormsEditorService = CType(provider.GetService(GetType(IWindowsFormsEditorService)), IWindowsFormsEditorService)
 			If (Not context Is Nothing) And (Not provider Is Nothing) Then
 				Dim inst As Object = context.Instance
@@ -43,13 +43,14 @@ Public Class IndexesEditor
 					Return (rep.Indexes)
 				End If
 			End If
+			End Using
 		Catch ex As Exception
 			' Restores the cursor before the message box.
 			Cursor.Current = Cursors.Default
                System.Windows.Forms.MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
 		End Try
 		' Reached when context or provider is Nothing, or after an error.
-		Return Nothing
+		Return value
 	End Function
 
 

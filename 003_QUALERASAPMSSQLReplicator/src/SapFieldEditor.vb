@@ -4,11 +4,11 @@
 
 	''' <summary>
 	''' OK returns the form's selected fields; any other result returns the owner's existing
-	''' SapFields. A null context or provider, or an error, returns Nothing.
+	''' SapFields. A null context or provider, or an error, returns the value unchanged.
 	''' </summary>
 	Public Overloads Overrides Function EditValue(ByVal [context] As System.ComponentModel.ITypeDescriptorContext, ByVal [provider] As System.IServiceProvider, ByVal [value] As Object) As Object
 		Try
-			Dim f As SapFieldEditorForm = New SapFieldEditorForm
+			Using f As SapFieldEditorForm = New SapFieldEditorForm
 
 			Dim es As System.Windows.Forms.Design.IWindowsFormsEditorService = CType(provider.GetService(GetType(System.Windows.Forms.Design.IWindowsFormsEditorService)), System.Windows.Forms.Design.IWindowsFormsEditorService)
 
@@ -45,6 +45,7 @@
 					Return owner.SapFields
 				End If
 			End If
+			End Using
 
 		Catch ex As Exception
 			' Puts the default cursor back before the warning is shown.
@@ -52,7 +53,7 @@
 			MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Warning)
 		End Try
 
-		Return Nothing
+		Return value
 	End Function
 
 	''' <summary>
