@@ -62,7 +62,7 @@ Module Module1
 
     End Function
 
-    Function ConvertLanguaueCode(ByVal s As String) As String
+    Function ConvertLanguageCode(ByVal s As String) As String
         '
         ' Convert language code to literal value
         '   e.g. 'DE' + 'EN' -> 'D' 'E'
@@ -174,23 +174,22 @@ Module Module1
 
     Function FindString(ByVal iStart As Integer, ByVal s As String, ByVal sFind As String) As Integer
 
-        Dim inString, Found As Boolean
+        Dim outsideQuotes As Boolean
         Dim i As Integer
 
-        ' inString is True while outside a quoted literal. Quotes before iStart are still counted,
-        ' so the state is right from iStart on.
-        inString = True
+        ' Quotes before iStart are still counted, so the state is right from iStart on.
+        outsideQuotes = True
 
         For i = 1 To Len(s) - Len(sFind) + 1
 
             If Mid(s, i, 1) = "'" Then
-                inString = Not inString
+                outsideQuotes = Not outsideQuotes
 
                 If sFind = "'" And i >= iStart Then
                     Return i
                 End If
 
-            ElseIf inString And i >= iStart Then
+            ElseIf outsideQuotes And i >= iStart Then
                 If Mid(s, i, Len(sFind)) = sFind Then
                     Return i
                 End If
@@ -205,16 +204,16 @@ Module Module1
 
     Function FindLogicalOperator(ByVal iStart As Integer, ByVal s As String) As Integer
 
-        Dim inString, Found As Boolean
+        Dim outsideQuotes As Boolean
         Dim i As Integer
 
-        inString = True
+        outsideQuotes = True
 
         For i = 1 To Len(s) - 5
             If Mid(s, i, 1) = "'" Then
-                inString = Not inString
+                outsideQuotes = Not outsideQuotes
 
-            ElseIf inString And i >= iStart Then
+            ElseIf outsideQuotes And i >= iStart Then
                 ' The position of the space before the operator is returned. A chunk cut there
                 ' ends with that space, and the next chunk starts at the operator word.
                 If Mid(s, i, 4) = " OR " Then
@@ -235,34 +234,34 @@ Module Module1
 
         Dim workstr As String
         Dim i As Integer
-        Dim inString As Boolean
+        Dim outsideQuotes As Boolean
 
         ' The padding lets the i - 1 and i + 1 lookups work at both ends; the loop skips the pads.
         s = " " & s & " "
 
         workstr = ""
-        inString = True
+        outsideQuotes = True
 
         ' Only the last space of a run is kept, and quoted text keeps its case. Example: "(MANDT =
         ' '800' or NOT MANDT  = '801')" becomes "( MANDT = '800' OR NOT MANDT = '801' )".
         For i = 2 To Len(s) - 1
             If Mid(s, i, 1) = "'" Then
-                inString = Not inString
+                outsideQuotes = Not outsideQuotes
 
                 workstr = workstr & "'"
-            ElseIf inString And Mid(s, i, 1) = "(" And
+            ElseIf outsideQuotes And Mid(s, i, 1) = "(" And
                 Mid(s, i + 1, 1) <> " " Then
                 workstr = workstr & "( "
 
-            ElseIf inString And Mid(s, i, 1) = ")" And
+            ElseIf outsideQuotes And Mid(s, i, 1) = ")" And
                 Mid(s, i - 1, 1) <> " " Then
                 workstr = workstr & " )"
 
-            ElseIf inString And Mid(s, i, 1) = " " And
+            ElseIf outsideQuotes And Mid(s, i, 1) = " " And
                 Mid(s, i + 1, 1) = " " Then
                 ' ignore
 
-            ElseIf inString Then
+            ElseIf outsideQuotes Then
                 workstr = workstr & Mid(s, i, 1).ToUpper()
 
             Else
@@ -278,7 +277,7 @@ Module Module1
 
         Dim workstr As String
         Dim i As Integer
-        Dim inString, Found As Boolean
+        Dim Found As Boolean
         Dim ilast, pstart, iPos As Integer
         Dim ss As String
 
@@ -288,7 +287,6 @@ Module Module1
         s = " " & s & " "
 
         workstr = ""
-        inString = True
 
         iPos = 1
 
@@ -312,8 +310,8 @@ Module Module1
 
                         ElseIf pstart > 0 And Mid(ss, i, 1) = "'" Then
 
-                             workstr = workstr & ConvertLanguaueCode(Mid(ss, pstart, i - pstart + 1))
-                             pstart = Nothing
+                            workstr = workstr & ConvertLanguageCode(Mid(ss, pstart, i - pstart + 1))
+                            pstart = Nothing
 
                         ElseIf pstart = Nothing Then
                             workstr = workstr & Mid(ss, i, 1)
@@ -340,14 +338,13 @@ Module Module1
 
         Dim workstr As String
         Dim i As Integer
-        Dim inString, Found As Boolean
+        Dim Found As Boolean
         Dim ilast, pstart, pquote, pbracket, iPos As Integer
         Dim ss As String
 
         Found = True
 
         workstr = ""
-        inString = True
 
         iPos = 1
 
@@ -405,7 +402,7 @@ Module Module1
 
     Function Fix_EmptyBrackets(ByVal s As String) As String
 
-        Dim inString, hasclose, hasoperator, hasOR, Found As Boolean
+        Dim outsideQuotes, hasclose, hasoperator, Found As Boolean
         Dim prev, popen, pclose, pstart, ilast, ipos, i As Integer
         ' The padding keeps an operator at the very end inside FindLogicalOperator's scan, which
         ' stops five characters short. It also keeps the Mid lookups after pclose in range.
@@ -420,29 +417,29 @@ Module Module1
                 ilast = Len(s)
             End If
 
-            inString = True
+            outsideQuotes = True
             hasclose = False
             hasoperator = False
             pstart = ipos
 
             For i = ipos To ilast
                 If Mid(s, i, 1) = "'" Then
-                    inString = Not inString
+                    outsideQuotes = Not outsideQuotes
                     hasclose = False
                     hasoperator = False
 
-                ElseIf inString And Mid(s, i, 1) = "(" Then
+                ElseIf outsideQuotes And Mid(s, i, 1) = "(" Then
                     prev = pstart
                     pstart = i
                     hasclose = True
 
-                ElseIf inString And hasclose And Mid(s, i, 1) = ")" Then
+                ElseIf outsideQuotes And hasclose And Mid(s, i, 1) = ")" Then
                     pclose = i
                     hasoperator = True
 
                     Exit For
 
-                ElseIf inString And hasclose And Mid(s, i, 1) <> " " Then
+                ElseIf outsideQuotes And hasclose And Mid(s, i, 1) <> " " Then
                     ' Any non-space character between "(" and ")" means the pair is not empty.
                     hasclose = False
                     hasoperator = False
