@@ -1,9 +1,9 @@
 /*
  * Stand-in for SAP's classic RFC library (librfc32) and for the SAP system behind it, which can't
  * be had. It exports only the functions that QUALERA.SAP.RFC calls, with the signatures that
- * Win32.4.vb declares. The "SAP system" is an SQLite database built from sap.sql beside this file:
- * logons are checked against its users, tables are read from it, and the function modules that it
- * lists in TFDIR run here in C, on the values the caller sends.
+ * Win32.NativeMethods.vb declares. The "SAP system" is an SQLite database built from sap.sql beside
+ * this file: logons are checked against its users, tables are read from it, and the function
+ * modules that it lists in TFDIR run here in C, on the values the caller sends.
  *
  * Settings (environment): RFC_STUB_DB, the database file (default sap.db beside librfc32.so; built
  * from RFC_STUB_SQL, default sap.sql beside librfc32.so, when missing). The registered-server side
