@@ -95,7 +95,6 @@ Friend Class CharDataType
                     ' Conversion can yield fewer bytes than length, so the array is grown to
                     ' exactly length bytes.
                     If (byteValue.GetUpperBound(0) - byteValue.GetLowerBound(0)) + 1 < length Then
-                        Dim fillLength As Integer = length - ((byteValue.GetUpperBound(0) - byteValue.GetLowerBound(0)) + 1)
                         Dim oldLength As Integer = (byteValue.GetUpperBound(0) + 1)
                         ReDim Preserve byteValue(length - 1)
                         Dim i As Integer

@@ -940,7 +940,7 @@ Friend Class ConnectionProperties
     ''' Maps a two-letter quoted code to the one-character code, ignoring case. Example: "'de'"
     ''' becomes "'D'". Any other four-character literal becomes "'E'".
     ''' </summary>
-    Public Function ConvertLanguaueCode(ByVal s As String) As String
+    Public Function ConvertLanguageCode(ByVal s As String) As String
 
         Dim sReturnString As String
 
@@ -948,7 +948,7 @@ Friend Class ConnectionProperties
         ' code such as 'D' is kept.
         If Len(s) <> 4 Then
             '4 = 2 language code characters + 2 single quotes
-            ConvertLanguaueCode = s
+            ConvertLanguageCode = s
             Exit Function
         End If
 
@@ -999,7 +999,7 @@ Friend Class ConnectionProperties
             Case Else : sReturnString = "'E'"           'defaults to English
         End Select
 
-        ConvertLanguaueCode = sReturnString
+        ConvertLanguageCode = sReturnString
 
     End Function
 
@@ -1011,23 +1011,22 @@ Friend Class ConnectionProperties
     Public Function FindString(ByVal iStart As Integer, ByVal s As String, ByVal sFind As String) As Integer
 
         Dim i As Integer
-        Dim inQuotes As Boolean
+        Dim outsideQuotes As Boolean
 
-        ' inQuotes is True while the scan is outside a literal. It starts True and flips at
-        ' every single quote.
-        inQuotes = True
+        ' outsideQuotes starts True and flips at every single quote.
+        outsideQuotes = True
         ' The scan always starts at 1 so that quote parity is counted from the beginning, even
         ' though matches before iStart are ignored.
         For i = 1 To Len(s) - Len(sFind) + 1
 
             ' Look for a quoted expression
             If Mid(s, i, 1) = "'" Then
-                inQuotes = Not inQuotes
+                outsideQuotes = Not outsideQuotes
 
                 ' Found it!
                 If sFind = "'" And i >= iStart Then FindString = i : Exit Function
 
-            ElseIf inQuotes And i >= iStart Then
+            ElseIf outsideQuotes And i >= iStart Then
 
                 If Mid(s, i, Len(sFind)) = sFind Then FindString = i : Exit Function
 
@@ -1045,18 +1044,18 @@ Friend Class ConnectionProperties
     Public Function FindLogicalOperator(ByVal iStart As Integer, ByVal s As String) As Integer
 
         Dim i As Integer
-        Dim inQuotes As Boolean
+        Dim outsideQuotes As Boolean
 
-        inQuotes = True
+        outsideQuotes = True
         ' Operators within the last five characters are not reported, so callers pad the
         ' string with trailing spaces.
         For i = 1 To Len(s) - 5
 
             If Mid(s, i, 1) = "'" Then
 
-                inQuotes = Not inQuotes
+                outsideQuotes = Not outsideQuotes
 
-            ElseIf inQuotes And i >= iStart Then
+            ElseIf outsideQuotes And i >= iStart Then
 
                 If Mid(s, i, 4) = " OR " Then
 
@@ -1085,37 +1084,37 @@ Friend Class ConnectionProperties
 
         Dim i As Integer
         Dim sReturnString As String
-        Dim inQuotes As Boolean
+        Dim outsideQuotes As Boolean
 
         ' The padding keeps the i - 1 and i + 1 look-ups in range; the loop skips both pads.
         s = " " & s & " "
         sReturnString = ""
-        inQuotes = True
+        outsideQuotes = True
 
         For i = 2 To Len(s) - 1
 
             If Mid(s, i, 1) = "'" Then
 
-                inQuotes = Not inQuotes
+                outsideQuotes = Not outsideQuotes
                 sReturnString = sReturnString & "'"
 
-            ElseIf inQuotes And Mid(s, i, 1) = "(" And _
+            ElseIf outsideQuotes And Mid(s, i, 1) = "(" And _
                     Mid(s, i + 1, 1) <> " " Then
 
                 sReturnString = sReturnString & "( "
 
-            ElseIf inQuotes And Mid(s, i, 1) = ")" And _
+            ElseIf outsideQuotes And Mid(s, i, 1) = ")" And _
                     Mid(s, i - 1, 1) <> " " Then
 
                 sReturnString = sReturnString & " )"
 
-            ElseIf inQuotes And Mid(s, i, 1) = " " And _
+            ElseIf outsideQuotes And Mid(s, i, 1) = " " And _
                     Mid(s, i + 1, 1) = " " Then
 
                 ' Eliminate duplicate spaces
                 sReturnString = sReturnString
 
-            ElseIf inQuotes Then
+            ElseIf outsideQuotes Then
 
                 ' Convert keywords to uppercase
                 sReturnString = sReturnString & Mid(s, i, 1).ToUpper
@@ -1134,7 +1133,7 @@ Friend Class ConnectionProperties
     End Function
 
     ''' <summary>
-    ''' Rewrites each quoted literal in clauses about sField through ConvertLanguaueCode.
+    ''' Rewrites each quoted literal in clauses about sField through ConvertLanguageCode.
     ''' Example: "SPRAS = 'DE'" becomes "SPRAS = 'D'". The field must stand with a space on each
     ''' side, so SPRAS='DE' is left unchanged.
     ''' </summary>
@@ -1172,7 +1171,7 @@ Friend Class ConnectionProperties
                         If tokenStart = 0 And Mid(sRoot, i, 1) = "'" Then        ' Token start
                             tokenStart = i
                         ElseIf tokenStart > 0 And Mid(sRoot, i, 1) = "'" Then    ' End of token
-                            sReturnString = sReturnString & ConvertLanguaueCode(Mid(sRoot, tokenStart, i - tokenStart + 1))
+                            sReturnString = sReturnString & ConvertLanguageCode(Mid(sRoot, tokenStart, i - tokenStart + 1))
                             tokenStart = 0
                         ElseIf tokenStart = 0 Then                           ' Just a regular character
                             sReturnString = sReturnString & Mid(sRoot, i, 1)
@@ -1266,7 +1265,7 @@ Friend Class ConnectionProperties
         Dim i As Integer
         Dim start As Integer, finish As Integer
         Dim more As Boolean
-        Dim inQuotes As Boolean
+        Dim outsideQuotes As Boolean
         Dim haveOpen As Boolean
         Dim haveClose As Boolean
         Dim openIndex As Integer
@@ -1285,29 +1284,29 @@ Friend Class ConnectionProperties
 
             finish = FindLogicalOperator(start, s)
             If finish = 0 Then finish = Len(s)
-            inQuotes = True
+            outsideQuotes = True
             haveClose = False
             haveOpen = False
             openIndex = start
             For i = start To finish
 
                 If Mid(s, i, 1) = "'" Then
-                    inQuotes = Not inQuotes
+                    outsideQuotes = Not outsideQuotes
                     ' A quote cancels any pending pair, so brackets inside a literal never
                     ' count.
                     haveOpen = False
                     haveClose = False
-                ElseIf inQuotes And Mid(s, i, 1) = "(" Then
+                ElseIf outsideQuotes And Mid(s, i, 1) = "(" Then
                     prevOpenIndex = openIndex
                     openIndex = i
                     haveOpen = True
-                ElseIf inQuotes And haveOpen And Mid(s, i, 1) = ")" Then
+                ElseIf outsideQuotes And haveOpen And Mid(s, i, 1) = ")" Then
                     closeIndex = i
                     haveClose = True
                     ' Stops at the first empty pair in the clause; only one pair is removed
                     ' per pass.
                     GoTo LookForAnd
-                ElseIf inQuotes And haveOpen And Mid(s, i, 1) <> " " Then
+                ElseIf outsideQuotes And haveOpen And Mid(s, i, 1) <> " " Then
                     haveOpen = False
                     haveClose = False
                 End If

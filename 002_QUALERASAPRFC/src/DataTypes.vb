@@ -406,22 +406,18 @@ Friend Class EmbeddedStructDataType
 
     Public Function GetValue(ByVal sourcePtr As IntPtr, ByVal length As Integer, ByVal decimals As Integer) As Object Implements IDataType.GetValue
         Dim inner As IntPtr = Marshal.ReadIntPtr(sourcePtr)
-        Dim lenght As Integer = 0
+        Dim byteCount As Integer = 0
         While True
-            Dim tmp As Byte = Marshal.ReadByte(inner, lenght)
+            Dim tmp As Byte = Marshal.ReadByte(inner, byteCount)
             If tmp = 0 Then
                 Exit While
             End If
-            lenght = lenght + 1
+            byteCount = byteCount + 1
         End While
 
-        Dim tmp2(3) As Byte
+        Dim value(byteCount - 1) As Byte
+        Marshal.Copy(inner, value, 0, Math.Min(value.Length, byteCount))
 
-        Dim value(lenght - 1) As Byte
-        Marshal.Copy(inner, value, 0, Math.Min(value.Length, lenght))
-
-        Dim doc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
-        Dim memoryStream As New System.IO.MemoryStream(value)
         Return Nothing
     End Function
 

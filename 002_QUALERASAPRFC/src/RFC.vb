@@ -253,7 +253,7 @@ Public Class RFC
         If _disposed Then Throw New ObjectDisposedException(Me.GetType.Name)
 
         Dim result As Boolean
-        Dim timeOutOccured As Boolean = False
+        Dim timeOutOccurred As Boolean = False
         Dim rc As RfcRcEnum
 
         If Me.AutoConnect And Not _connecting Then
@@ -343,7 +343,7 @@ Public Class RFC
                 Select Case rc
                     Case RfcRcEnum.RFC_RETRY
                         If Now > DateAdd(DateInterval.Second, timeoutSecs, loopStartTime) Then
-                            timeOutOccured = True
+                            timeOutOccurred = True
                             ' After a timeout the connection stays open only if the cancel
                             ' reports RFC_CANCELED. Any other result disconnects it. In every
                             ' case the function returns False without receiving.
@@ -368,15 +368,15 @@ Public Class RFC
             End While
 
         ElseIf RFCListener IsNot Nothing AndAlso RFCListener.SleepTimeMilliSecs <> -1 Then
-            ' In this loop timeOutOccured is set nowhere but the OnNoDataAvailable call, so
+            ' In this loop timeOutOccurred is set nowhere but the OnNoDataAvailable call, so
             ' only the listener can end the wait early. A listener SleepTimeMilliSecs of -1
             ' skips polling, and RfcReceiveExt is then reached directly.
             While (True)
                 rc = RfcListen(_connectionProps.Handle)
                 Select Case rc
                     Case RfcRcEnum.RFC_RETRY
-                        Me.RFCListener.OnNoDataAvailable(timeOutOccured)
-                        If timeOutOccured Then
+                        Me.RFCListener.OnNoDataAvailable(timeOutOccurred)
+                        If timeOutOccurred Then
                             rc = CType(RfcCancel(_connectionProps.Handle, RfcCancelTypeEnum.RfcCancelTypeSoft), RfcRcEnum)
                             Select Case rc
                                 Case RfcRcEnum.RFC_CANCELED
@@ -400,7 +400,7 @@ Public Class RFC
 
         ' On a timeout, nothing is received: the tables and import fields keep their old
         ' contents and the chained RFC is not run.
-        If Not timeOutOccured Then
+        If Not timeOutOccurred Then
 
             If RFCListener IsNot Nothing Then
                 RFCListener.OnBeforeReceive()

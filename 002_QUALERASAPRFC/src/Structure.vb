@@ -1,7 +1,6 @@
 Imports System
 Imports System.Runtime.InteropServices
 Imports System.Text
-Imports QUALERA.MIS.Utility
 
 Public Class [Structure]
 	Friend Sub New(ByVal connProps as ConnectionProperties) 

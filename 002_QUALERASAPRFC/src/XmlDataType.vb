@@ -1,5 +1,4 @@
 Imports QUALERA.SAP.RFC.Win32
-Imports System.IO
 Imports System.Xml
 Imports System.Runtime.InteropServices
 
@@ -128,7 +127,6 @@ Friend Class XmlDataType
         Dim L As Integer
         Dim bSource As Byte
         Dim arrbTemp As Byte()
-        Dim baBuffer(3) As Byte
         ' sourcePtr holds the address of the data, not the data itself, so it is dereferenced
         ' first.
         Dim srcPtr As IntPtr = Marshal.ReadIntPtr(sourcePtr)
@@ -147,9 +145,6 @@ Friend Class XmlDataType
         ' Five bytes followed by a zero give L = 5, an array of 5 bytes, and all 5 bytes
         ' copied. Math.Min always equals L here.
         Marshal.Copy(srcPtr, arrbTemp, 0, Math.Min(arrbTemp.Length, L))
-
-        Dim xmlDocument As New XmlDocument
-        Dim documentStream As New MemoryStream(arrbTemp)
 
         Return Nothing
     End Function

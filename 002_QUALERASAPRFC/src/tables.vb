@@ -1,6 +1,5 @@
 Option Strict On
 
-Imports QUALERA.Library.Data
 Imports System.ComponentModel
 
 '''<Summary>
