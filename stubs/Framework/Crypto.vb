@@ -32,10 +32,10 @@ Namespace QUALERA.Security.Cryptography
         Public Function Decrypt(ByVal data As Byte(), ByVal seed As String) As Byte()
             Using aes As Aes = CreateAes(seed)
                 Dim iv(15) As Byte
-                Array.Copy(data, iv, 16)
+                Array.Copy(data, iv, iv.Length)
                 aes.IV = iv
                 Using decryptor As ICryptoTransform = aes.CreateDecryptor()
-                    Return decryptor.TransformFinalBlock(data, 16, data.Length - 16)
+                    Return decryptor.TransformFinalBlock(data, iv.Length, data.Length - iv.Length)
                 End Using
             End Using
         End Function
