@@ -3,7 +3,7 @@
 ''' Length, Description, IsKey.
 ''' </summary>
 <Serializable()> _
-Public Class [SapField]
+Public Class SapField
     Inherits System.MarshalByRefObject
     Implements System.ComponentModel.IEditableObject
 

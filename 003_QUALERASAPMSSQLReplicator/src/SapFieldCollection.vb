@@ -2,7 +2,7 @@
 ''' Hashtable keyed by field id; adding a key that is already present throws.
 ''' </summary>
 <Serializable()> _
-	Public Class SapFieldCollection
+Public Class SapFieldCollection
 	Inherits System.Collections.DictionaryBase
 
 	Public Function Add(ByVal fieldId As String, ByVal sapField As SapField) As SapField

@@ -1,6 +1,5 @@
 Imports QUALERA.Web.UI
 Imports QUALERA.Web.UI.ComponentModel
-Imports QUALERA.Management.ImportExport.UtilityManager
 
 ''' <summary>
 ''' Edits the replicator's SapFields list by offering every field of the SAP structure and
